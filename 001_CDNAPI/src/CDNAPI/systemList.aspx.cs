@@ -1,0 +1,52 @@
+using System;
+using System.Web;
+using System.Web.UI;
+using System.Web.UI.WebControls;
+using System.IO;
+using System.Xml;
+using System.Data;
+
+namespace CDNAPI
+{
+    public partial class systemList : System.Web.UI.Page
+    {
+        /// <summary>
+        /// Rebuilds the list on every request, postbacks included, so the repeater always shows the
+        /// folder's current files.
+        /// </summary>
+        protected void Page_Load(object sender, EventArgs e)
+        {
+            DataTable dt = new DataTable();
+            dt.Columns.Add("wsDomian", System.Type.GetType("System.String"));
+            string txmlurl = AppDomain.CurrentDomain.BaseDirectory + @"\system";
+            try
+            {
+                DirectoryInfo dirInfo = new DirectoryInfo(txmlurl);
+                foreach (FileInfo file in dirInfo.GetFiles("*.xml"))
+                {
+                    XmlDocument xmldoc = new XmlDocument();
+                    xmldoc.Load(txmlurl + @"\" + file.Name);
+                    // A file without a root/domain node makes SelectSingleNode return null and
+                    // this line throws.
+                    string tdomain = xmldoc.SelectSingleNode("root/domain").InnerText;
+                    // Matching is case-sensitive and anywhere in the text, so "Web" is kept while
+                    // any domain containing "web" is dropped.
+                    if (tdomain.IndexOf("web")>-1)
+                    {
+                        continue;
+                    }
+                    dt.Rows.Add(
+                        tdomain
+                       );
+                }
+                rptList.DataSource = dt;
+                rptList.DataBind();
+            }
+            catch (Exception)
+            {
+                // Rethrowing keeps the original stack trace; the page gets no partial list.
+                throw;
+            }
+        }
+    }
+}
