@@ -1,5 +1,5 @@
 Imports System.Web
-Imports CdnDatabaseApi
+Imports CDNAPI
 
 Public Class Global_asax
     Inherits System.Web.HttpApplication
@@ -28,9 +28,10 @@ Public Class Global_asax
         If (Text.RegularExpressions.Regex.IsMatch(url, "<|>|[|(|)|\|[|]|%|;|'|""|""+")) Then
             Response.ContentType = "text/html"
             Response.StatusCode = 404
-            ' Response.End aborts the request, so the checks below never run for a matched
-            ' address.
+            ' Response.End completes the request; Return keeps the checks below from running for
+            ' a matched address.
             Response.End()
+            Return
         End If
         If (ex IsNot Nothing AndAlso ex.GetHttpCode() = 404) Then
             Response.StatusCode = ex.GetHttpCode()
