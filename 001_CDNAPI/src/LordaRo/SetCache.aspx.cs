@@ -37,7 +37,7 @@ namespace LordaRo
                         {
                             System.IO.Directory.Delete(Server.MapPath(strKey), true);
                         }
-                        File.Delete(System.Web.HttpContext.Current.Server.MapPath("/system/" + Md5(item.ToLower()) + ".xml"));
+                        API.delUserConfigXml(item.ToLower());
                     }
                     status += 2;
                 }
@@ -93,7 +93,7 @@ namespace LordaRo
 
                 if (domainHost != null)
                 {
-                    File.Delete(System.Web.HttpContext.Current.Server.MapPath("/system/" + Md5(domainHost) + ".xml"));
+                    API.delUserConfigXml(domainHost);
                     string path = "/cache/" + Md5(domainHost.ToLower() + key);
                     if (System.IO.Directory.Exists(Server.MapPath(path)))
                     {
