@@ -73,7 +73,7 @@ http {
 CONF
     nginx -e "$run/nginx.log" -c "$run/nginx.conf" & PIDS+=($!)
     for _ in $(seq 120); do
-        curl -s -o /dev/null "http://127.0.0.1:$PORT/ApiPage.aspx" && return 0
+        curl -sf -o /dev/null "http://127.0.0.1:$PORT/ApiPage.aspx" && return 0
         sleep 1
     done
     echo "the site did not start; see $run" >&2
@@ -92,7 +92,7 @@ dotnet build "$ROOT/002_AlroTix/src/AlroTix.vbproj" -c Release -nologo -v q -clp
 case "${1:-}" in
 start)
     assemble "$ROOT/site"
-    serve "$ROOT/site" "$ROOT/site/.run" "$ROOT/stubs/sites.tsv" "$ROOT/stubs/update"
+    serve "$ROOT/site" "$ROOT/.run" "$ROOT/stubs/sites.tsv" "$ROOT/stubs/update"
     echo "serving http://127.0.0.1:$PORT/ from $ROOT/site; Ctrl-C stops it"
     wait
     ;;
