@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Net;
-using System.Xml;
 using Xunit;
 
 namespace CDNAPI.Tests
@@ -24,8 +23,7 @@ namespace CDNAPI.Tests
 
             foreach (var domain in new[] { "shop", "shop.test", "www.shop.test", "b2.shop.test", "b3.shop.test", "m.shop.test", "m2.shop.test" })
             {
-                var config = new XmlDocument();
-                config.Load(Site.ConfigFile(domain));
+                var config = Site.Config(domain);
                 Assert.Equal(domain, config.SelectSingleNode("root/domain").InnerText);
                 Assert.Equal("4", config.SelectSingleNode("root/wsCenterServer").InnerText);
                 Assert.Equal("shop", config.SelectSingleNode("root/wsDomainSys").InnerText);

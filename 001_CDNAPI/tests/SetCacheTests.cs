@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Net;
-using System.Xml;
 using Xunit;
 
 namespace CDNAPI.Tests
@@ -16,13 +15,6 @@ namespace CDNAPI.Tests
             Site.SetSites(
                 "41\t1\t3_i_nx\tname\tname.test\t\t\t\t\t\t" + LongAgo,
                 "42\t2\t3_i_nx\tother\tother.test\t\t\t\t\t\t" + LongAgo);
-        }
-
-        static string CenterServerInConfig(string domain)
-        {
-            var config = new XmlDocument();
-            config.Load(Site.ConfigFile(domain));
-            return config.SelectSingleNode("root/wsCenterServer").InnerText;
         }
 
         [Fact]
@@ -64,7 +56,7 @@ namespace CDNAPI.Tests
             Site.SetSites("41\t9\t3_i_nx\tname\tname.test\t\t\t\t\t\t" + LongAgo);
 
             Assert.EndsWith("更新成功！", Site.Text("/SetCache.aspx", "name.d3.cdnhost.example"));
-            Assert.Equal("9", CenterServerInConfig("name"));
+            Assert.Equal("9", Site.Config("name").SelectSingleNode("root/wsCenterServer").InnerText);
             Assert.False(Directory.Exists(Site.CacheFolder("name")));
         }
 

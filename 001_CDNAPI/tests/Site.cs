@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Net;
 using System.Text;
+using System.Xml;
 using Xunit;
 
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
@@ -67,6 +68,13 @@ namespace CDNAPI.Tests
         public static string ConfigFile(string domain)
         {
             return Path("system/" + Md5(domain).ToLower() + ".xml");
+        }
+
+        public static XmlDocument Config(string domain)
+        {
+            var config = new XmlDocument();
+            config.Load(ConfigFile(domain));
+            return config;
         }
 
         public static string CacheFolder(string domain)
