@@ -5,7 +5,7 @@ It answers what API.cs asks of http://www.d2.cdnhost.example/manage/domain_list.
   ?t=0&domain=D           the sites one of whose domains is D
   ?t=0&compare_date=DATE  the sites changed since DATE (the site's DateTime.ToString())
 in the form API.Text2DataTable reads: a header line of tab-separated column names, then one line
-a site, each ended by \\n.
+a site, each ended by \\n; an empty data file gets an empty answer.
 The sites come from a data file of that same form, read anew on each request; its column wsUpDate
 holds each site's time of change, local time, as YYYY-MM-DD HH:MM:SS.
 
@@ -39,7 +39,7 @@ class Handler(BaseHTTPRequestHandler):
         query = parse_qs(url.query)
         with open(sys.argv[1], encoding="utf-8") as data:
             lines = [line.rstrip("\r\n") for line in data if line.strip()]
-        columns = lines[0].split("\t")
+        columns = lines[0].split("\t") if lines else []
         sites = [dict(zip(columns, line.split("\t"))) for line in lines[1:]]
         if "domain" in query:
             domain = query["domain"][0].lower()
@@ -50,7 +50,7 @@ class Handler(BaseHTTPRequestHandler):
         else:
             return self.send_error(400)
         body = "".join("\t".join(row) + "\n"
-                       for row in [columns] + [[s.get(c, "") for c in columns] for s in sites])
+                       for row in [columns] + [[s.get(c, "") for c in columns] for s in sites] if lines)
         self.send_response(200)
         self.send_header("Content-Type", "text/plain; charset=utf-8")
         self.end_headers()

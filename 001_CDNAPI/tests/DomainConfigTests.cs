@@ -83,6 +83,10 @@ namespace CDNAPI.Tests
             HttpStatusCode status;
             Assert.Contains("<h1>Bad Request</h1>", Site.Text("/LibCall.aspx?call=RunAPI&arg=getsysdomain:nobody.test", out status));
             Assert.Equal(HttpStatusCode.NotFound, status);
+
+            File.WriteAllText(Environment.GetEnvironmentVariable("CDN_SITES_FILE"), "");
+            Assert.Contains("<h1>Bad Request</h1>", Site.Text("/LibCall.aspx?call=RunAPI&arg=getsysdomain:nobody.test", out status));
+            Assert.Equal(HttpStatusCode.NotFound, status);
         }
     }
 }

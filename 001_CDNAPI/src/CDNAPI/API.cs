@@ -425,33 +425,27 @@ namespace CDNAPI
         {
             WebRequest request = WebRequest.Create(url);
             request.Timeout = 20000;
-            WebResponse response = request.GetResponse();
-            StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.UTF8);
-            var returnstr = reader.ReadToEnd();
-            reader.Close();
-            response.Close();
-            reader.Dispose();
-          
-            return returnstr;
+            using (WebResponse response = request.GetResponse())
+            using (StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
+            {
+                return reader.ReadToEnd();
+            }
         }
         private static string getHtmlfromUrl_60s(string url)
         {
             WebRequest request = WebRequest.Create(url);
             request.Timeout = 60000;
-            WebResponse response = request.GetResponse();
-            StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.UTF8);
-            var returnstr = reader.ReadToEnd();
-            reader.Close();
-            response.Close();
-            reader.Dispose();
-          
-            return returnstr;
+            using (WebResponse response = request.GetResponse())
+            using (StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
+            {
+                return reader.ReadToEnd();
+            }
         }
         public static DataTable Text2DataTable(string str)
         {
             DataTable dataTable = new DataTable();
 
-            string strCol = str.Substring(0, str.IndexOf('\n'));
+            string strCol = str.Split('\n')[0];
 
             //为dt增加列
             #region 为dt增加列
@@ -487,6 +481,11 @@ namespace CDNAPI
                 }
                 else
                     tempStr += str[i].ToString();
+            }
+            if (arrsindex > 0 || tempStr != "")
+            {
+                dr1[arrsindex] = tempStr;
+                dataTable.Rows.Add(dr1);
             }
             #endregion
 
