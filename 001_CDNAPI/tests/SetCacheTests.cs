@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Net;
+using System.Threading;
 using Xunit;
 
 namespace CDNAPI.Tests
@@ -58,6 +59,39 @@ namespace CDNAPI.Tests
             Assert.EndsWith("更新成功！", Site.Text("/SetCache.aspx", "name.d3.cdnhost.example"));
             Assert.Equal("9", Site.Config("name").SelectSingleNode("root/wsCenterServer").InnerText);
             Assert.False(Directory.Exists(Site.CacheFolder("name")));
+        }
+
+        [Fact]
+        public void FetchesTheAskingHostsPageOnEveryCall()
+        {
+            Site.SetSites("43\t1\t3_i_nx\tlocal\t127.0.0.2\t\t\t\t\t\t" + LongAgo);
+            var listener = new HttpListener();
+            listener.Prefixes.Add("http://127.0.0.2:80/");
+            listener.Start();
+            var fetches = 0;
+            new Thread(() =>
+            {
+                try
+                {
+                    while (true)
+                    {
+                        var context = listener.GetContext();
+                        Interlocked.Increment(ref fetches);
+                        context.Response.Close(new byte[] { 111, 107 }, false);
+                    }
+                }
+                catch (Exception) { } // the listener stopped
+            }) { IsBackground = true }.Start();
+            try
+            {
+                for (int i = 0; i < 3; i++)
+                    Assert.EndsWith("更新成功！", Site.Text("/SetCache.aspx", "127.0.0.2"));
+                Assert.Equal(3, fetches);
+            }
+            finally
+            {
+                listener.Stop();
+            }
         }
 
         [Fact]

@@ -195,7 +195,8 @@ namespace LordaRo
 
                 }
             }
-
+            if (Response != null)
+                Response.Close();
         }
 
 
