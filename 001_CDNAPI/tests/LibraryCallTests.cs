@@ -29,7 +29,7 @@ namespace CDNAPI.Tests
                 using (var response = Site.Get("/LibCall.aspx?call=" + call + "&arg=" + file))
                     return response.ContentType.Split(';')[0];
             };
-            Assert.Equal("image/jpeg", typeOf("/a.png"));
+            Assert.Equal("image/png", typeOf("/a.png"));
             Assert.Equal("text/xml", typeOf("/a.xml"));
             Assert.Equal("text/css", typeOf("/a.css"));
             Assert.Equal("text/html", typeOf("/a.txt"));

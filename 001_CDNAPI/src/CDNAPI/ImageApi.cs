@@ -42,7 +42,7 @@ namespace CDNAPI
                 string ext = Path.GetExtension(imgPath).ToLower();
                 if (ext == ".jpg" || ext == ".bmp" || ext == ".png")
                 {
-                    context.Response.ContentType = "image/jpeg";
+                    context.Response.ContentType = ext == ".jpg" ? "image/jpeg" : "image/" + ext.Substring(1);
                 }
                 else if (ext == ".xml")
                 {
@@ -66,7 +66,7 @@ namespace CDNAPI
                     string ext = Path.GetExtension(realUrl).ToLower();
                     if (ext == ".jpg" || ext == ".bmp" || ext == ".png")
                     {
-                        context.Response.ContentType = "image/jpeg";
+                        context.Response.ContentType = ext == ".jpg" ? "image/jpeg" : "image/" + ext.Substring(1);
                     }
                     else if (ext == ".xml")
                     {
