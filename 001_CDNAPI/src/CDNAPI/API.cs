@@ -445,7 +445,9 @@ namespace CDNAPI
         {
             DataTable dataTable = new DataTable();
 
-            string strCol = str.Split('\n')[0];
+            if (!str.EndsWith("\n"))
+                str += "\n";
+            string strCol = str.Substring(0, str.IndexOf('\n'));
 
             //为dt增加列
             #region 为dt增加列
@@ -481,11 +483,6 @@ namespace CDNAPI
                 }
                 else
                     tempStr += str[i].ToString();
-            }
-            if (arrsindex > 0 || tempStr != "")
-            {
-                dr1[arrsindex] = tempStr;
-                dataTable.Rows.Add(dr1);
             }
             #endregion
 
