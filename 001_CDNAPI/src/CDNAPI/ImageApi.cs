@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Web;
-using CDNAPI;
 
 namespace CDNAPI
 {
@@ -19,7 +18,7 @@ namespace CDNAPI
             if (ext == ".jpg" || ext == ".bmp" || ext == ".png")
             {
                 FileStream fs = new FileStream(context.Server.MapPath(imgPath), FileMode.Append, FileAccess.Write);
-                byte[] c = { byte.Parse("0") };
+                byte[] c = { 0 };
                 fs.Write(c, 0, c.Length);
                 fs.Close();
             }
