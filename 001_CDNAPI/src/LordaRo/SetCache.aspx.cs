@@ -103,7 +103,7 @@ namespace LordaRo
                     status += 2;
                 }
             }
-            Response.Write("<script type=\"text/javascript\">console.log(\"" + Request.Url.Host.ToString() + "----" + Request.Url.Scheme.ToString() + "\")</script>");
+            Response.Write("<script type=\"text/javascript\">console.log(\"" + Request.Url.Host + "----" + Request.Url.Scheme + "\")</script>");
 
             string host = null;
             if (Request.Url.Host.IndexOf("cdnhost.example") > -1 || Request.Url.Host.IndexOf("sitehost.example") > -1)
@@ -161,7 +161,7 @@ namespace LordaRo
                 return ;
             API.getUserConfigXml(Url.Substring(Url.IndexOf("://") + 3));//服务器地址
             bool bResult = false;
-            HttpWebResponse Response = null;
+            HttpWebResponse response = null;
 
             HttpWebRequest request = (HttpWebRequest)System.Net.WebRequest.Create(Url);
             request.Method = "get";
@@ -170,16 +170,16 @@ namespace LordaRo
             request.Credentials = System.Net.CredentialCache.DefaultCredentials;
             try
             {
-                Response = (HttpWebResponse)request.GetResponse();
+                response = (HttpWebResponse)request.GetResponse();
                 bResult = true;
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 for (int i = 0; i < 5; i++)
                 {
                     try
                     {
-                        Response = (HttpWebResponse)request.GetResponse();
+                        response = (HttpWebResponse)request.GetResponse();
                         bResult = true;
                     }
                     catch (Exception)
@@ -195,8 +195,8 @@ namespace LordaRo
 
                 }
             }
-            if (Response != null)
-                Response.Close();
+            if (response != null)
+                response.Close();
         }
 
 
