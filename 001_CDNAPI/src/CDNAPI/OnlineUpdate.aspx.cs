@@ -67,7 +67,6 @@ namespace CDNAPI
 
                 response = (FtpWebResponse)reqFTP.GetResponse();
                 Stream ftpStream = response.GetResponseStream();
-                long cl = response.ContentLength;
                 int bufferSize = 2048;
                 int readCount;
                 byte[] buffer = new byte[bufferSize];
@@ -102,7 +101,6 @@ namespace CDNAPI
                 ftp.KeepAlive = true;
                 FtpWebResponse response = (FtpWebResponse)ftp.GetResponse();
                 Stream ftpStream = response.GetResponseStream();
-                long cl = response.ContentLength;
                 int bufferSize = 2048;
                 int readCount;
                 byte[] buffer = new byte[bufferSize];
@@ -128,24 +126,24 @@ namespace CDNAPI
         {
             try
             {
-                System.Net.HttpWebRequest Myrq = (System.Net.HttpWebRequest)System.Net.HttpWebRequest.Create(URL);
-                System.Net.HttpWebResponse myrp = (System.Net.HttpWebResponse)Myrq.GetResponse();
-                System.IO.Stream st = myrp.GetResponseStream();
+                System.Net.HttpWebRequest request = (System.Net.HttpWebRequest)System.Net.HttpWebRequest.Create(URL);
+                System.Net.HttpWebResponse response = (System.Net.HttpWebResponse)request.GetResponse();
+                System.IO.Stream st = response.GetResponseStream();
                 System.IO.Stream so = new System.IO.FileStream(filename, System.IO.FileMode.Create);
                 byte[] by = new byte[1024];
-                int osize = st.Read(by, 0, (int)by.Length);
+                int osize = st.Read(by, 0, by.Length);
                 while (osize > 0)
                 {
                     so.Write(by, 0, osize);
-                    osize = st.Read(by, 0, (int)by.Length);
+                    osize = st.Read(by, 0, by.Length);
                 }
                 so.Close();
                 st.Close();
-                myrp.Close();
-                Myrq.Abort();
+                response.Close();
+                request.Abort();
                 return true;
             }
-            catch (System.Exception e)
+            catch (System.Exception)
             {
                 return false;
             }
@@ -154,17 +152,17 @@ namespace CDNAPI
 
         public void DownLoadAllFiles(string FtpPath, string savePath)
         {
-            List<string> i = GetFtpFileList2(FtpPath);
-            for (int n = 0; n < i.Count; n++)
+            List<string> fileList = GetFtpFileList2(FtpPath);
+            for (int n = 0; n < fileList.Count; n++)
             {
-                if (!i[n].Contains("//"))
+                if (!fileList[n].Contains("//"))
                 {
-                    DownloadFTP(FtpPath, ftpUserName, ftpUserPwd, i[n].ToString(), savePath);
+                    DownloadFTP(FtpPath, ftpUserName, ftpUserPwd, fileList[n], savePath);
                 }
                 else
                 {
-                    string srcUrl = FtpPath + @"/" + i[n].ToString().Replace("//", "");
-                    string destPath = Path.Combine(savePath, i[n].ToString().Replace("//", ""));
+                    string srcUrl = FtpPath + @"/" + fileList[n].Replace("//", "");
+                    string destPath = Path.Combine(savePath, fileList[n].Replace("//", ""));
                     if (!System.IO.Directory.Exists(destPath))
                     {
                         Directory.CreateDirectory(destPath);
@@ -215,12 +213,12 @@ namespace CDNAPI
             { return null; }
         }
 
-        public List<string> GetFtpFileList2(string RequedstPath)
+        public List<string> GetFtpFileList2(string RequestPath)
         {
             List<string> FtpPathList = new List<string>();
             try
             {
-                string uri = RequedstPath; //这里是一个文件夹 
+                string uri = RequestPath; //这里是一个文件夹 
                 FtpWebRequest ftpRequest = (FtpWebRequest)WebRequest.Create(new Uri(uri));
                 ftpRequest.Credentials = new NetworkCredential(ftpUserName, ftpUserPwd);
                 ftpRequest.Method = WebRequestMethods.Ftp.ListDirectoryDetails;
