@@ -98,7 +98,7 @@ namespace CDNAPI
         private static string getDomain(string suffix, string parm)
         {
             string domain = parm;
-            string wsCenterServer = "1";
+            string wsCenterServer;
             Match mch = Regex.Match(parm, @"^(\w+)\.[dms]*\d+\.cdnhost\.example$");
             if (mch.Success)
             {
@@ -160,8 +160,7 @@ namespace CDNAPI
         /// <returns></returns>
         public static XmlDocument getUserConfigXml(string domain)
         {
-            string strSystemDirVirtualPath = systemDirVirtualPath;
-            string strSystemDirDiskPath = HttpContext.Current.Server.MapPath(strSystemDirVirtualPath);
+            string strSystemDirDiskPath = HttpContext.Current.Server.MapPath(systemDirVirtualPath);
             if (!Directory.Exists(strSystemDirDiskPath))
             {
                 Directory.CreateDirectory(strSystemDirDiskPath);
@@ -228,8 +227,7 @@ namespace CDNAPI
         {
 
             #region 取用户文件路径
-            string strSystemDirVirtualPath = systemDirVirtualPath;
-            string strSystemDirDiskPath = HttpContext.Current.Server.MapPath(strSystemDirVirtualPath);
+            string strSystemDirDiskPath = HttpContext.Current.Server.MapPath(systemDirVirtualPath);
             if (!Directory.Exists(strSystemDirDiskPath))
             {
                 Directory.CreateDirectory(strSystemDirDiskPath);
@@ -297,9 +295,9 @@ namespace CDNAPI
             DateTime date = System.DateTime.Now.AddMinutes(-30);
             string sDate = date.ToString();
 
-            string jsonDate = getHtmlfromUrl(apiUrl + "?t=0&compare_date=" + HttpUtility.UrlEncode(sDate));
+            string strSiteList = getHtmlfromUrl(apiUrl + "?t=0&compare_date=" + HttpUtility.UrlEncode(sDate));
 
-            DataTable dt = Text2DataTable(jsonDate);
+            DataTable dt = Text2DataTable(strSiteList);
 
             if (dt == null || dt.Rows.Count == 0)
                 return 0;
@@ -462,27 +460,27 @@ namespace CDNAPI
             //数据库返回的记录
             #region 为dt增加行
             string tempStr = "";
-            int arrsindex = 0;
-            DataRow dr1 = dataTable.NewRow();
+            int colIndex = 0;
+            DataRow dr = dataTable.NewRow();
 
             for (int i = strCol.Length + 1; i < str.Length; i++)
             {
                 if (str[i] == '\t')
                 {
-                    dr1[arrsindex] = tempStr;
-                    arrsindex++;
+                    dr[colIndex] = tempStr;
+                    colIndex++;
                     tempStr = "";
                 }
                 else if (str[i] == '\n')
                 {
-                    dr1[arrsindex] = tempStr;
-                    dataTable.Rows.Add(dr1);
-                    arrsindex = 0;
+                    dr[colIndex] = tempStr;
+                    dataTable.Rows.Add(dr);
+                    colIndex = 0;
                     tempStr = "";
-                    dr1 = dataTable.NewRow();
+                    dr = dataTable.NewRow();
                 }
                 else
-                    tempStr += str[i].ToString();
+                    tempStr += str[i];
             }
             #endregion
 
