@@ -17,26 +17,26 @@ namespace CDNAPI
         protected void Page_Load(object sender, EventArgs e)
         {
             DataTable dt = new DataTable();
-            dt.Columns.Add("wsDomian", System.Type.GetType("System.String"));
-            string txmlurl = AppDomain.CurrentDomain.BaseDirectory + @"\system";
+            dt.Columns.Add("wsDomian", typeof(string));
+            string systemDir = AppDomain.CurrentDomain.BaseDirectory + @"\system";
             try
             {
-                DirectoryInfo dirInfo = new DirectoryInfo(txmlurl);
+                DirectoryInfo dirInfo = new DirectoryInfo(systemDir);
                 foreach (FileInfo file in dirInfo.GetFiles("*.xml"))
                 {
                     XmlDocument xmldoc = new XmlDocument();
-                    xmldoc.Load(txmlurl + @"\" + file.Name);
+                    xmldoc.Load(systemDir + @"\" + file.Name);
                     // A file without a root/domain node makes SelectSingleNode return null and
                     // this line throws.
-                    string tdomain = xmldoc.SelectSingleNode("root/domain").InnerText;
+                    string domain = xmldoc.SelectSingleNode("root/domain").InnerText;
                     // Matching is case-sensitive and anywhere in the text, so "Web" is kept while
                     // any domain containing "web" is dropped.
-                    if (tdomain.IndexOf("web")>-1)
+                    if (domain.IndexOf("web")>-1)
                     {
                         continue;
                     }
                     dt.Rows.Add(
-                        tdomain
+                        domain
                        );
                 }
                 rptList.DataSource = dt;
